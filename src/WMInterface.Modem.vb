@@ -1,0 +1,93 @@
+' Placeholders for the modem members of WMInterface that later issues write.
+Partial Public Class WMInterface
+    Private objEncode As WMEncode
+    Private WithEvents objDecode As WMDecode
+    Public Sub UpdateFrequencyConstellation(ByRef dblFreq() As Double, ByRef intScore As Integer)
+        Throw New NotImplementedException
+    End Sub
+    Public Sub UpdatePhaseConstellation(ByRef dblPhases() As Double, ByRef dblMag() As Double, ByVal intOrder As Integer, ByRef intScore As Integer, ByVal blnPSK As Boolean)
+        Throw New NotImplementedException
+    End Sub
+    Public Function Break() As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function Over() As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function CaptureDevices() As String
+        Throw New NotImplementedException
+    End Function
+    Public Function PlaybackDevices() As String
+        Throw New NotImplementedException
+    End Function
+    Public Sub ClearOBQueue()
+        Throw New NotImplementedException
+    End Sub
+    Public Function Codec() As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function StartCodec(ByRef strFault As String) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function StopCodec(ByRef strFault As String) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function Connect(ByVal strCall As String) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Sub Disconnect()
+        Throw New NotImplementedException
+    End Sub
+    Public Sub DirtyDisconnect()
+        Throw New NotImplementedException
+    End Sub
+    Public Function FECSEND(ByRef strFault As String, ByVal strParameter As String) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function GetDataMode() As String
+        Throw New NotImplementedException
+    End Function
+    Public Function OneMinuteThroughput() As Integer
+        Throw New NotImplementedException
+    End Function
+    Public Function SendDisconnectedID(ByRef strFault As String, ByVal intDelay As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function SpeedTest() As Integer
+        Throw New NotImplementedException
+    End Function
+    Public Function TwoToneTest() As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Sub DataToSend(ByVal bytData() As Byte)
+        Throw New NotImplementedException
+    End Sub
+End Class
+Public Class WMModulate
+    Public Function ModNCar4FSK(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCarV4FSK(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCar4PSKTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCar8PSKTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCar16PSKTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCar8QAMTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCar16QAMTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+    Public Function ModNCar32QAMTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
+        Throw New NotImplementedException
+    End Function
+End Class
+Public Class WMWaveTools
+End Class
