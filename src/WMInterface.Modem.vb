@@ -14,24 +14,9 @@ Partial Public Class WMInterface
     Public Function Over() As Boolean
         Throw New NotImplementedException
     End Function
-    Public Function CaptureDevices() As String
-        Throw New NotImplementedException
-    End Function
-    Public Function PlaybackDevices() As String
-        Throw New NotImplementedException
-    End Function
     Public Sub ClearOBQueue()
         Throw New NotImplementedException
     End Sub
-    Public Function Codec() As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function StartCodec(ByRef strFault As String) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function StopCodec(ByRef strFault As String) As Boolean
-        Throw New NotImplementedException
-    End Function
     Public Function Connect(ByVal strCall As String) As Boolean
         Throw New NotImplementedException
     End Function
@@ -50,15 +35,12 @@ Partial Public Class WMInterface
     Public Function OneMinuteThroughput() As Integer
         Throw New NotImplementedException
     End Function
-    Public Function SendDisconnectedID(ByRef strFault As String, ByVal intDelay As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
     Public Function SpeedTest() As Integer
         Throw New NotImplementedException
     End Function
-    Public Function TwoToneTest() As Boolean
-        Throw New NotImplementedException
-    End Function
+    Private objWaveTools As New WMWaveTools
+    Friend Sub ProcessNewSamples(ByVal bytSamples() As Byte)
+    End Sub
     Public Sub DataToSend(ByVal bytData() As Byte)
         Throw New NotImplementedException
     End Sub
@@ -90,4 +72,7 @@ Public Class WMModulate
     End Function
 End Class
 Public Class WMWaveTools
+    Public Function ReadWaveFile(ByVal strFile As String) As Byte()
+        Throw New NotImplementedException
+    End Function
 End Class

@@ -64,6 +64,7 @@ Public Class WMInterface
     Private Sub tmrPoll_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrPoll.Tick
         If blnForceClose Then Close() : Exit Sub
         If Visible <> blnVisible Then Visible = blnVisible
+        PollSoundCard()
 
         While queTNCStatus.Count > 0
             Dim stcStatus As Status = queTNCStatus.Dequeue
