@@ -101,6 +101,11 @@ Partial Public Class WMInterface
         Return True
     End Function
 
+    ' Plays the frame that an encoder of objEncode wrote to strWaveFile
+    Private Function SendWaveFile(ByVal strFrame As String) As Boolean
+        Return PlayWave(objWaveTools.ReadWaveFile(strWaveFile), strFrame)
+    End Function
+
     ' Called by the window's timer: ends a transmission, sends a due ID, feeds captured samples
     Private Sub PollSoundCard()
         If Not Codec() Then Exit Sub
@@ -116,7 +121,7 @@ Partial Public Class WMInterface
         If Not blnTransmitting And Now >= dttIDDue Then
             dttIDDue = Date.MaxValue
             Dim strCall As String = WMCB.MyCallsign & If(WMCB.Suffix = "", "", "-" & WMCB.Suffix)
-            If objEncode.Make2CarID4FSK(strWaveFile, strCall, WMCB.MyGridsquare) Then PlayWave(objWaveTools.ReadWaveFile(strWaveFile), "ID " & strCall)
+            If objEncode.Make2CarID4FSK(strWaveFile, strCall, WMCB.MyGridsquare) Then SendWaveFile("ID " & strCall)
         End If
 
         Dim intCapturePos, intReadPos As Integer
