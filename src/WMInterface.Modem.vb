@@ -14,25 +14,7 @@ Partial Public Class WMInterface
     Public Function Over() As Boolean
         Throw New NotImplementedException
     End Function
-    Public Sub ClearOBQueue()
-        Throw New NotImplementedException
-    End Sub
-    Public Function Connect(ByVal strCall As String) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Sub Disconnect()
-        Throw New NotImplementedException
-    End Sub
-    Public Sub DirtyDisconnect()
-        Throw New NotImplementedException
-    End Sub
-    Public Function FECSEND(ByRef strFault As String, ByVal strParameter As String) As Boolean
-        Throw New NotImplementedException
-    End Function
     Public Function GetDataMode() As String
-        Throw New NotImplementedException
-    End Function
-    Public Function OneMinuteThroughput() As Integer
         Throw New NotImplementedException
     End Function
     Public Function SpeedTest() As Integer
@@ -41,8 +23,10 @@ Partial Public Class WMInterface
     Private objWaveTools As New WMWaveTools
     Friend Sub ProcessNewSamples(ByVal bytSamples() As Byte)
     End Sub
-    Public Sub DataToSend(ByVal bytData() As Byte)
-        Throw New NotImplementedException
+    Private strLastRcvdCall As String
+    Private intLastRcvdSessionID As Integer
+    Private Sub ProcessRcvdFrame(ByVal intFrameType As Integer, ByVal intResult As Integer)
+        ARQRcvdFrame(intFrameType, intResult)
     End Sub
 End Class
 Public Class WMModulate

@@ -65,6 +65,7 @@ Public Class WMInterface
         If blnForceClose Then Close() : Exit Sub
         If Visible <> blnVisible Then Visible = blnVisible
         PollSoundCard()
+        ARQPoll()
 
         While queTNCStatus.Count > 0
             Dim stcStatus As Status = queTNCStatus.Dequeue
