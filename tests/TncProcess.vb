@@ -15,7 +15,7 @@ Public Class TncProcess
     Public ReadOnly Control As New TcpClient
     Private ReadOnly Shared objRandom As New Random
 
-    Public Sub New(ByVal strSettings As String, Optional ByVal strFolder As String = Nothing)
+    Public Sub New(ByVal strSettings As String, Optional ByVal strFolder As String = Nothing, Optional ByVal strAudioLinesDir As String = Nothing)
         If strFolder IsNot Nothing Then Folder = strFolder
         Directory.CreateDirectory(Folder)
         For Each strFile As String In {"WINMORTNC.exe", "WINMORTNC.exe.config", "Stubs.dll"}
@@ -28,7 +28,9 @@ Public Class TncProcess
         Else
             ControlPort = CInt(File.ReadAllLines(strIni).First(Function(l) l.StartsWith("TCP Control Port=")).Split("="c)(1))
         End If
-        Program = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(Folder, "WINMORTNC.exe") & """") With {.UseShellExecute = False, .WorkingDirectory = Folder})
+        Dim objStart As New ProcessStartInfo("mono", """" & Path.Combine(Folder, "WINMORTNC.exe") & """") With {.UseShellExecute = False, .WorkingDirectory = Folder}
+        If strAudioLinesDir IsNot Nothing Then objStart.EnvironmentVariables("VIRTUAL_AUDIO_LINES_DIR") = strAudioLinesDir
+        Program = Process.Start(objStart)
         Dim dttGiveUp As Date = Now.AddSeconds(30)
         Do
             Try

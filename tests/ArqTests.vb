@@ -1,0 +1,112 @@
+Imports System.Net.Sockets
+
+' Two TNCs on crossed virtual audio lines (A plays on line 1 and hears line 2, B the other way),
+' driven by their hosts over the control and data ports
+Public Class ArqTests
+
+    Private ReadOnly strAudioDir As String = IO.Path.Combine(IO.Path.GetTempPath, "tnc-audio-" & Guid.NewGuid.ToString("N"))
+
+    Private Function StartTnc(ByVal strCall As String, ByVal strCapture As String, ByVal strPlayback As String) As TncProcess
+        Return New TncProcess("MyCallsign=" & strCall & vbLf & "CaptureDevice=" & strCapture & vbLf & "PlaybackDevice=" & strPlayback, Nothing, strAudioDir)
+    End Function
+
+    Private Function OpenData(ByVal objTNC As TncProcess) As TcpClient
+        Dim tcpData As TcpClient = objTNC.ConnectDataPort
+        Assert.Equal("CMD", objTNC.ReadLine)
+        Return tcpData
+    End Function
+
+    Private Shared Function ReadBytes(ByVal tcpData As TcpClient, ByVal intCount As Integer) As Byte()
+        Dim bytData(intCount - 1) As Byte
+        Dim intRead As Integer = 0
+        While intRead < intCount
+            Dim intNew As Integer = tcpData.GetStream.Read(bytData, intRead, intCount - intRead)
+            If intNew = 0 Then Throw New IO.IOException("data port closed")
+            intRead += intNew
+        End While
+        Return bytData
+    End Function
+
+    ' Repeats a query until its reply is the one expected (the link answers in its own time)
+    Private Shared Sub WaitForReply(ByVal objTNC As TncProcess, ByVal strCommand As String, ByVal strReply As String)
+        Dim dttGiveUp As Date = Now.AddSeconds(15)
+        Do
+            Dim strLast As String = objTNC.Command(strCommand).LastOrDefault(Function(strLine) strLine.StartsWith(strCommand))
+            If strLast = strReply Then Exit Sub
+            If Now > dttGiveUp Then Assert.Equal(strReply, strLast)
+            Threading.Thread.Sleep(300)
+        Loop
+    End Sub
+
+    <Fact>
+    Public Sub ArqSessionConnectsCarriesDataAndDisconnects()
+        Dim bytSent(299) As Byte
+        Call New Random(6).NextBytes(bytSent)
+        Using objA As TncProcess = StartTnc("A1AAA", "Virtual Line 2-a1", "Virtual Line 1-1a"),
+              objB As TncProcess = StartTnc("B2BBB", "Virtual Line 1-1a", "Virtual Line 2-a1")
+            Assert.Equal({"FAULT Connect Failure"}, objA.Command("CONNECT B2BBB"))
+            objA.Command("CODEC TRUE")
+            objB.Command("CODEC TRUE")
+            objB.Command("LISTEN TRUE")
+            objB.Command("MYAUX C3CCC")
+            Using tcpA As TcpClient = OpenData(objA), tcpB As TcpClient = OpenData(objB)
+                tcpA.GetStream.Write(bytSent, 0, bytSent.Length)
+                WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 300")
+                Assert.Contains("CONNECT IN PROCESS", objA.Command("CONNECT B2BBB"))
+                Assert.Equal("CONNECTED B2BBB 1600", objA.WaitFor("CONNECTED"))
+                Assert.Equal(bytSent, ReadBytes(tcpB, 300))
+                Assert.Equal("CONNECTED A1AAA 1600", objB.WaitFor("CONNECTED"))
+                WaitForReply(objA, "BUFFERS", "BUFFERS 0 300 0 300 300")
+                objA.Command("DISCONNECT")
+                objA.WaitFor("DISCONNECTED")
+                objB.WaitFor("DISCONNECTED")
+                Assert.Equal({"STATE Disconnected"}, objB.Command("STATE"))
+
+                ' A call given by MYAUX answers; the IRS ends this session
+                objA.Command("CONNECT C3CCC")
+                Assert.Equal("CONNECTED C3CCC 1600", objA.WaitFor("CONNECTED"))
+                Assert.Equal("CONNECTED A1AAA 1600", objB.WaitFor("CONNECTED"))
+                objB.Command("DISCONNECT")
+                objB.WaitFor("DISCONNECTED")
+                objA.WaitFor("DISCONNECTED")
+
+                ' Nobody answers: MAXCONREQ tries (a request lasts 1.5 s), then Disconnected
+                objA.Command("MAXCONREQ 3")
+                Dim dttStart As Date = Now
+                Assert.Contains("CONNECT IN PROCESS", objA.Command("CONNECT N0BODY"))
+                objA.WaitFor("NEWSTATE Disconnected")
+                Assert.InRange((Now - dttStart).TotalSeconds, 3 * 1.5, 20)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FecBroadcastReachesAListeningTnc()
+        Dim bytSent(99) As Byte
+        Call New Random(8).NextBytes(bytSent)
+        Using objA As TncProcess = StartTnc("A1AAA", "Virtual Line 2-a1", "Virtual Line 1-1a"),
+              objB As TncProcess = StartTnc("B2BBB", "Virtual Line 1-1a", "Virtual Line 2-a1")
+            objA.Command("CODEC TRUE")
+            objB.Command("CODEC TRUE")
+            Assert.StartsWith("FAULT", objA.Command("FECSEND 700").Single)
+            Using tcpA As TcpClient = OpenData(objA), tcpB As TcpClient = OpenData(objB)
+                For Each strBW As String In {"500", "1600", "off"}
+                    objB.Command("FECRCV " & If(strBW = "off", "FALSE", "TRUE"))
+                    tcpA.GetStream.Write(bytSent, 0, bytSent.Length)
+                    WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 100")
+                    objA.Command("FECSEND " & If(strBW = "off", "1600", strBW))
+                    If strBW <> "off" Then
+                        ' 100 bytes in whole frames of 16-byte blocks: 128 bytes, zero padded
+                        Dim bytRcvd() As Byte = ReadBytes(tcpB, 128)
+                        Assert.Equal(bytSent, bytRcvd.Take(100).ToArray)
+                        Assert.All(bytRcvd.Skip(100), Sub(bytPad) Assert.Equal(0, CInt(bytPad)))
+                    End If
+                    objA.WaitFor("NEWSTATE Disconnected")
+                Next
+                Threading.Thread.Sleep(1500)
+                Assert.Equal(0, tcpB.Available)
+            End Using
+        End Using
+    End Sub
+
+End Class
