@@ -35,9 +35,6 @@ Partial Public Class WMInterface
     Public Function OneMinuteThroughput() As Integer
         Throw New NotImplementedException
     End Function
-    Public Function SpeedTest() As Integer
-        Throw New NotImplementedException
-    End Function
     Private objWaveTools As New WMWaveTools
     Friend Sub ProcessNewSamples(ByVal bytSamples() As Byte)
     End Sub

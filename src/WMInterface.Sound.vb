@@ -152,4 +152,23 @@ Partial Public Class WMInterface
         Return PlayWave(bytSamples, "Two Tone Test")
     End Function
 
+    ' Times modulating an ID frame and demodulating its symbols: how many times faster than real
+    ' time this machine does the TNC's work
+    Public Function SpeedTest() As Integer
+        Dim objTimer As Stopwatch = Stopwatch.StartNew
+        If Not objEncode.Make2CarID4FSK(strWaveFile, "TEST", "") Then Return 0
+        Dim bytSamples() As Byte = objWaveTools.ReadWaveFile(strWaveFile)
+        Dim bytIQ(2 * bytSamples.Length - 1) As Byte
+        For intSample As Integer = 0 To bytSamples.Length \ 2 - 1
+            bytIQ(4 * intSample) = bytSamples(2 * intSample)
+            bytIQ(4 * intSample + 1) = bytSamples(2 * intSample + 1)
+        Next
+        Dim dblI(-1), dblQ(-1), dblFreqs() As Double
+        Dim intPeak, intPtr As Integer
+        Dim objTestDemodulate As New WMDemodulate
+        objTestDemodulate.NCOMixIQ(dblI, dblQ, intPeak, bytIQ, dblNCOFreq, 12000)
+        objTestDemodulate.DemodNCar4FSKSymbols(intPtr, dblI, dblQ, dblI.Length \ 256, dblFreqs, 2)
+        Return CInt(bytSamples.Length / 24 / Math.Max(1, objTimer.ElapsedMilliseconds))
+    End Function
+
 End Class

@@ -2,6 +2,9 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 
+' The programs share the virtual audio lines, so tests run one at a time
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Starts a copy of the built program in a folder of its own, with its own ini, as a user would
 ''' (under Mono), and talks to its control port as a host does.
