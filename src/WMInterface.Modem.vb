@@ -69,7 +69,7 @@ Public Class WMModulate
     End Function
 End Class
 Public Class WMWaveTools
-    Public Function ReadWaveFile(ByVal strFile As String) As Byte()
+    Public Function ReadWave(ByVal strFile As String) As Byte()
         Throw New NotImplementedException
     End Function
 End Class

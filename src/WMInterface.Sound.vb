@@ -103,7 +103,7 @@ Partial Public Class WMInterface
 
     ' Plays the frame that an encoder of objEncode wrote to strWaveFile
     Private Function SendWaveFile(ByVal strFrame As String) As Boolean
-        Return PlayWave(objWaveTools.ReadWaveFile(strWaveFile), strFrame)
+        Return PlayWave(objWaveTools.ReadWave(strWaveFile), strFrame)
     End Function
 
     ' Called by the window's timer: ends a transmission, sends a due ID, feeds captured samples
@@ -157,7 +157,7 @@ Partial Public Class WMInterface
     Public Function SpeedTest() As Integer
         Dim objTimer As Stopwatch = Stopwatch.StartNew
         If Not objEncode.Make2CarID4FSK(strWaveFile, "TEST", "") Then Return 0
-        Dim bytSamples() As Byte = objWaveTools.ReadWaveFile(strWaveFile)
+        Dim bytSamples() As Byte = objWaveTools.ReadWave(strWaveFile)
         Dim bytIQ(2 * bytSamples.Length - 1) As Byte
         For intSample As Integer = 0 To bytSamples.Length \ 2 - 1
             bytIQ(4 * intSample) = bytSamples(2 * intSample)
