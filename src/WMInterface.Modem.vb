@@ -17,9 +17,6 @@ Partial Public Class WMInterface
     Public Function GetDataMode() As String
         Throw New NotImplementedException
     End Function
-    Public Function SpeedTest() As Integer
-        Throw New NotImplementedException
-    End Function
     Private objWaveTools As New WMWaveTools
     Friend Sub ProcessNewSamples(ByVal bytSamples() As Byte)
     End Sub
@@ -56,7 +53,7 @@ Public Class WMModulate
     End Function
 End Class
 Public Class WMWaveTools
-    Public Function ReadWaveFile(ByVal strFile As String) As Byte()
+    Public Function ReadWave(ByVal strFile As String) As Byte()
         Throw New NotImplementedException
     End Function
 End Class
