@@ -1,13 +1,6 @@
 ' Placeholders for the modem members of WMInterface that later issues write.
 Partial Public Class WMInterface
-    Private objEncode As WMEncode
-    Private WithEvents objDecode As WMDecode
-    Public Sub UpdateFrequencyConstellation(ByRef dblFreq() As Double, ByRef intScore As Integer)
-        Throw New NotImplementedException
-    End Sub
-    Public Sub UpdatePhaseConstellation(ByRef dblPhases() As Double, ByRef dblMag() As Double, ByVal intOrder As Integer, ByRef intScore As Integer, ByVal blnPSK As Boolean)
-        Throw New NotImplementedException
-    End Sub
+    Friend objEncode As New WMEncode
     Public Function Break() As Boolean
         Throw New NotImplementedException
     End Function
@@ -62,32 +55,4 @@ Partial Public Class WMInterface
     Public Sub DataToSend(ByVal bytData() As Byte)
         Throw New NotImplementedException
     End Sub
-End Class
-Public Class WMModulate
-    Public Function ModNCar4FSK(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCarV4FSK(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCar4PSKTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCar8PSKTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCar16PSKTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCar8QAMTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCar16QAMTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function ModNCar32QAMTCMIFFT(ByVal Filename As String, ByVal bytSymbols() As Byte, ByVal intFrameType As Integer, ByVal intNumCar As Integer) As Boolean
-        Throw New NotImplementedException
-    End Function
-End Class
-Public Class WMWaveTools
 End Class

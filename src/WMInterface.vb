@@ -33,8 +33,6 @@ Public Class WMInterface
 
         objModulate = New WMModulate
         objDemodulate = New WMDemodulate
-        objEncode = New WMEncode
-        objDecode = New WMDecode(Me)
 
         Dim blnPortOpen As Boolean
         objWMPort = New WMPort(Me, blnPortOpen)
