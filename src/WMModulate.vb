@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Turns the encoders' symbols into wave files (12000 samples/s, 16 bit mono) in the form
-''' WMDemodulate reads: leader, sync symbol, frame type, then the data symbols. Symbol value v of
-''' carrier c is at v's place in the carrier's share of the array (carrier 0 first).
+''' WMDemodulate reads: leader, sync symbol, frame type, then the data symbols. Carrier c sends
+''' the c-th equal share of the symbol array.
 ''' </summary>
 Public Class WMModulate
 
