@@ -10,6 +10,7 @@ Partial Public Class WMInterface
     Private intCaptureReadPos As Integer
     Private blnTransmitting As Boolean
     Private dttIDDue As Date = Date.MaxValue
+    Private objWaveTools As New WMWaveTools
     Private strWaveFile As String = IO.Path.Combine(IO.Path.GetTempPath, "TNC" & Process.GetCurrentProcess.Id.ToString & ".wav")
 
     Private Shared Function SoundFormat() As WaveFormat
@@ -62,6 +63,7 @@ Partial Public Class WMInterface
             objCaptureBuffer.Start(True)
             Dim intReadPos As Integer
             objCaptureBuffer.GetCurrentPosition(intCaptureReadPos, intReadPos)
+            ResetReceive()
         Catch ex As Exception
             strFault = "Codec start failed: " & ex.Message
             StopCodec("")
@@ -112,6 +114,7 @@ Partial Public Class WMInterface
         If blnTransmitting AndAlso Not objPlayBuffer.Status.Playing Then
             blnTransmitting = False
             dttPTTRelease = Now
+            ResetReceive()
             Dim stcStatus As Status
             stcStatus.ControlName = "lblXmtFrame"
             stcStatus.Text = ""
