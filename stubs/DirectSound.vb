@@ -301,6 +301,8 @@ Namespace Microsoft.DirectX.DirectSound
             End SyncLock
         End Sub
 
+        Private ReadOnly _noise As New Random
+
         Private Function Target() As Long
             Return VirtualClock.SampleIndex(_rate) - _rate * VirtualLines.CaptureLagMs \ 1000
         End Function
@@ -319,7 +321,8 @@ Namespace Microsoft.DirectX.DirectSound
             _line.MixInto(mix, _filled + skip, _rate, _cache)
             Dim p As Integer = CInt((_pos + skip) Mod _buf.Length)
             For i As Integer = 0 To n - 1
-                _buf(p) = CShort(Math.Max(Short.MinValue, Math.Min(Short.MaxValue, mix(i))))
+                ' A converter's noise floor of one step: no real capture is ever digital zero
+                _buf(p) = CShort(Math.Max(Short.MinValue, Math.Min(Short.MaxValue, mix(i) + _noise.Next(-1, 2))))
                 p += 1
                 If p = _buf.Length Then p = 0
             Next
