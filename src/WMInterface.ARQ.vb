@@ -12,6 +12,8 @@ Partial Public Class WMInterface
     Private intARQTries As Integer
     Private blnAwaitAnswer As Boolean                   ' a frame went out (or is due from the ISS) and its answer is awaited
     Private intAnswerSymbols As Integer                 ' symbols per carrier of the frame awaited
+    Private blnTurnPending As Boolean                   ' BREAK or OVER asked: the BREAK code (170) goes out at my next chance
+    Private blnTurnSent As Boolean                      ' it went out: its ACK swaps ISS and IRS
     Private dttLastHeard As Date
     Private strRemoteCall As String
     Private queConfirmed As New Queue(Of KeyValuePair(Of Date, Integer))
@@ -35,11 +37,27 @@ Partial Public Class WMInterface
             Case ConnectionState.ISS, ConnectionState.IRS
                 If enmWINMORState = ConnectionState.IRS Then blnAwaitAnswer = True : intAnswerSymbols = 192
                 intARQTries = 0
+                blnTurnPending = False
+                blnTurnSent = False
                 NewState(ConnectionState.Disconnecting)
             Case Else
                 EndSession()
         End Select
     End Sub
+
+    ' BREAK: the IRS asks for the turn with the BREAK code in place of its next ACK
+    Public Function Break() As Boolean
+        If enmWINMORState <> ConnectionState.IRS Then Return False
+        blnTurnPending = True
+        Return True
+    End Function
+
+    ' OVER: the ISS (after the answer it awaits) or the IRS sends the BREAK code, and the turn changes
+    Public Function Over() As Boolean
+        If enmWINMORState <> ConnectionState.ISS And enmWINMORState <> ConnectionState.IRS Then Return False
+        blnTurnPending = True
+        Return True
+    End Function
 
     Public Sub DirtyDisconnect()
         If enmWINMORState <> ConnectionState.Offline And enmWINMORState <> ConnectionState.Disconnected Then EndSession()
@@ -86,7 +104,12 @@ Partial Public Class WMInterface
                 intARQTries += 1
                 If objEncode.Make2CarCR4FSK(strWaveFile, WMCB.MyCallsign, strRemoteCall) Then SendAndWait("ConReq " & strRemoteCall)
             Case ConnectionState.ISS
-                SendDataFrame()
+                If blnTurnPending Then SendTurn() Else SendDataFrame()
+            Case ConnectionState.IRS
+                ' With AUTOBREAK an IRS with data to send breaks by itself; a BREAK that had no ACK
+                ' and after which the ISS went silent was taken
+                If WMCB.AutoBreak And lstOBQueue.Count > 0 Then blnTurnPending = True
+                If blnTurnSent Then SwapTurn()
             Case ConnectionState.Disconnecting
                 If intARQTries >= intDisconnectTries Then EndSession() : Exit Sub
                 intARQTries += 1
@@ -113,8 +136,6 @@ Partial Public Class WMInterface
             stcConnectedCall.strCallsign = strLastRcvdCall
             stcConnectedCall.intSessionID = intLastRcvdSessionID
             intCarriers = If(stcConnectedCall.intSessionBW = 500, 2, 8)
-            objDecode.InitializeIBPacketsInProcess()
-            objDecode.ClearCollections()
             If enmState = ConnectionState.Disconnected Then NewState(ConnectionState.ConnectPending)
             ' The ACK mask tells the caller my session bandwidth in 100 Hz
             SendACK(stcConnectedCall.intSessionBW \ 100)
@@ -136,6 +157,8 @@ Partial Public Class WMInterface
                 intCarriers = If(stcConnectedCall.intSessionBW = 500, 2, 8)
                 NewState(ConnectionState.ISS)
                 objWMPort.SendCommand("CONNECTED " & strRemoteCall & " " & stcConnectedCall.intSessionBW.ToString)
+            ElseIf blnTurnSent Then
+                SwapTurn()      ' my BREAK was acknowledged
             ElseIf enmState = ConnectionState.ISS Then
                 blnAwaitAnswer = False
                 ConfirmCarriers(intResult)
@@ -148,13 +171,25 @@ Partial Public Class WMInterface
             If enmState = ConnectionState.Connecting Then Exit Sub
             SendACK(0)
             EndSession()
+        ElseIf intFrameType = 1 And intResult = 170 Then
+            ' The other side takes or hands over the turn
+            If enmState <> ConnectionState.ISS And enmState <> ConnectionState.IRS Then Exit Sub
+            SwapTurn()
+            SendACK(0)
         ElseIf enmState = ConnectionState.Disconnecting Then
             blnAwaitAnswer = False      ' the ISS sent: my DISCONNECT goes out now
-        ElseIf enmState = ConnectionState.ConnectPending Or enmState = ConnectionState.IRS Then
-            ' A frame of the ISS: the first one of the session makes me IRS; each gets an ACK
+        ElseIf enmState = ConnectionState.IRS And blnTurnPending Then
+            SendTurn()                  ' my BREAK in place of the ACK
+        Else
+            ' A frame of the ISS: the first one of the session makes me IRS, one heard as ISS
+            ' means my OVER was taken; each gets an ACK
             If enmState = ConnectionState.ConnectPending Then
                 NewState(ConnectionState.IRS)
                 objWMPort.SendCommand("CONNECTED " & stcConnectedCall.strCallsign & " " & stcConnectedCall.intSessionBW.ToString)
+            ElseIf enmState = ConnectionState.ISS Then
+                SwapTurn()
+            ElseIf enmState <> ConnectionState.IRS Then
+                Exit Sub
             End If
             SendACK(If(intFrameType = 1, 0, intResult))
         End If
@@ -246,6 +281,22 @@ Partial Public Class WMInterface
         intAnswerSymbols = 12       ' an ACK or control frame
     End Sub
 
+    ' The BREAK code: its answer is awaited as long as the ISS may take to repeat a data frame
+    Private Sub SendTurn()
+        If Not objEncode.Make2Car4FSKCodedControl(strWaveFile, 170) Then Exit Sub
+        SendAndWait("BREAK")
+        blnTurnSent = True
+        If enmWINMORState = ConnectionState.IRS Then intAnswerSymbols = 400
+    End Sub
+
+    ' ISS and IRS change places; the old ISS keeps its unacknowledged packets for its next turn
+    Private Sub SwapTurn()
+        blnTurnPending = False
+        blnTurnSent = False
+        blnAwaitAnswer = False
+        NewState(If(enmWINMORState = ConnectionState.ISS, ConnectionState.IRS, ConnectionState.ISS))
+    End Sub
+
     Private Sub SendACK(ByVal intMask As Integer)
         If objEncode.Make2CarACK4FSKFEC(strWaveFile, CByte(intMask And &HFF)) Then SendWaveFile("ACK " & Hex(intMask))
     End Sub
@@ -266,12 +317,18 @@ Partial Public Class WMInterface
         intNextPSN = 1
         intARQTries = 0
         blnAwaitAnswer = False
+        blnTurnPending = False
+        blnTurnSent = False
         dttLastHeard = Now
+        objDecode.InitializeIBPacketsInProcess()
+        objDecode.ClearCollections()
     End Sub
 
     ' Both ends of a session: Disconnected, the host told, the unsent data dropped, the ID sent
     Private Sub EndSession()
         blnAwaitAnswer = False
+        blnTurnPending = False
+        blnTurnSent = False
         ReDim bytCarPacket(7)
         lstOBQueue.Clear()
         stcConnectedCall.intOBBytesToConfirm = 0

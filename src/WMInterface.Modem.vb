@@ -1,12 +1,6 @@
 ' Placeholders for the modem members of WMInterface that later issues write.
 Partial Public Class WMInterface
     Friend objEncode As New WMEncode
-    Public Function Break() As Boolean
-        Throw New NotImplementedException
-    End Function
-    Public Function Over() As Boolean
-        Throw New NotImplementedException
-    End Function
     Public Function GetDataMode() As String
         Throw New NotImplementedException
     End Function

@@ -109,4 +109,45 @@ Public Class ArqTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ArqTurnsChangeWithBreakOverAndAutobreak()
+        Dim bytFromA(99), bytFromB(99), bytAuto(49) As Byte
+        Call New Random(7).NextBytes(bytFromA)
+        Call New Random(9).NextBytes(bytFromB)
+        Call New Random(11).NextBytes(bytAuto)
+        Using objA As TncProcess = StartTnc("A1AAA", "Virtual Line 2-a1", "Virtual Line 1-1a"),
+              objB As TncProcess = StartTnc("B2BBB", "Virtual Line 1-1a", "Virtual Line 2-a1")
+            objA.Command("CODEC TRUE")
+            objB.Command("CODEC TRUE")
+            Assert.Equal({"OVER Not in IRS or ISS state, Over request ignored"}, objA.Command("OVER"))
+            Using tcpA As TcpClient = OpenData(objA), tcpB As TcpClient = OpenData(objB)
+                tcpA.GetStream.Write(bytFromA, 0, bytFromA.Length)
+                WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 100")
+                objA.Command("CONNECT B2BBB")
+                objA.WaitFor("CONNECTED")
+                Assert.Equal(bytFromA, ReadBytes(tcpB, 100))
+                Assert.Equal({"BREAK - Not in IRS state, break request ignored"}, objA.Command("BREAK"))
+
+                ' B's host breaks in and sends
+                tcpB.GetStream.Write(bytFromB, 0, bytFromB.Length)
+                WaitForReply(objB, "OUTQUEUED", "OUTQUEUED 100")
+                Assert.Contains("BREAK - Break initiated", objB.Command("BREAK"))
+                objB.WaitFor("NEWSTATE ISS")
+                objA.WaitFor("NEWSTATE IRS")
+                Assert.Equal(bytFromB, ReadBytes(tcpA, 100))
+
+                ' With AUTOBREAK A takes the turn back when its host writes
+                objA.Command("AUTOBREAK TRUE")
+                tcpA.GetStream.Write(bytAuto, 0, bytAuto.Length)
+                objA.WaitFor("NEWSTATE ISS")
+                Assert.Equal(bytAuto, ReadBytes(tcpB, 50))
+
+                ' OVER from the ISS hands the turn to B
+                Assert.Contains("OVER OVER initiated", objA.Command("OVER"))
+                objA.WaitFor("NEWSTATE IRS")
+                objB.WaitFor("NEWSTATE ISS")
+            End Using
+        End Using
+    End Sub
+
 End Class
