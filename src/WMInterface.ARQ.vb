@@ -18,6 +18,16 @@ Partial Public Class WMInterface
     Private strRemoteCall As String
     Private queConfirmed As New Queue(Of KeyValuePair(Of Date, Integer))
     Private objRS8Link As New WMReedSoloman8
+    ' Data modes: 0 4FSK, 1 4PSK or 8QAM, 2 8PSK or 16QAM, 3 16PSK or 32QAM, 4 the 2-carrier short frame
+    Private ReadOnly intModeRoom() As Integer = {22, 34, 72, 108, 6}        ' payload bytes a packet
+    Private ReadOnly intModeT() As Integer = {10, 4, 8, 13, 2}              ' RS of the data block
+    Private ReadOnly intModeParityT() As Integer = {23, 23, 46, 69, 0}      ' RS of the parity block
+    Private ReadOnly intModeBlock() As Integer = {48, 48, 94, 141, 16}      ' bytes a carrier
+    Private intMode As Integer                          ' ISS: the mode climbed or fallen to
+    Private intFrameMode As Integer                     ' of the last data frame and its packets
+    Private blnFrameQAM As Boolean
+    Private intFrameCarriers As Integer = 2
+    Private intCarSends(7) As Integer                   ' times each carrier's packet went out: odd sends carry its parity block
 
     ' CONNECT: starts the connect requests, sent by ARQPoll
     Public Function Connect(ByVal strCall As String) As Boolean
@@ -96,7 +106,8 @@ Partial Public Class WMInterface
         If blnAwaitAnswer Then
             ' An answer takes its frame's time plus the far side's delay in answering
             If (Now - dttPTTRelease).TotalMilliseconds < FrameMs(intAnswerSymbols) + WMCB.ResponseDelay + intTurnaround Then Exit Sub
-            blnAwaitAnswer = False      ' no answer: the state's next step repeats
+            blnAwaitAnswer = False      ' no answer: the state's next step repeats, data one mode lower
+            If enmWINMORState = ConnectionState.ISS And intFrameMode < 4 And bytCarPacket.Any(Function(bytPacket) Not IsNothing(bytPacket)) Then intMode = Math.Max(0, intMode - 1)
         End If
         Select Case enmWINMORState
             Case ConnectionState.Connecting
@@ -197,7 +208,7 @@ Partial Public Class WMInterface
 
     ' Counts the acknowledged carriers as confirmed and frees them for new packets
     Private Sub ConfirmCarriers(ByVal intMask As Integer)
-        For intCar As Integer = 0 To intCarriers - 1
+        For intCar As Integer = 0 To intFrameCarriers - 1
             If (intMask And CarrierBit(intCar)) = 0 OrElse IsNothing(bytCarPacket(intCar)) Then Continue For
             Dim intCount As Integer = bytCarPacket(intCar)(3)
             stcConnectedCall.intBytesConfirmed += intCount
@@ -205,20 +216,34 @@ Partial Public Class WMInterface
             queConfirmed.Enqueue(New KeyValuePair(Of Date, Integer)(Now, intCount))
             bytCarPacket(intCar) = Nothing
         Next
+        ' A data frame fully acknowledged: one mode up; one with a carrier missed: one down
+        If intFrameMode = 4 Then Exit Sub
+        If bytCarPacket.All(Function(bytPacket) IsNothing(bytPacket)) Then intMode = Math.Min(3, intMode + 1) Else intMode = Math.Max(0, intMode - 1)
     End Sub
 
     ' The ACK bit of a carrier: 2^(7-c) with 8 carriers, the middle two bits with 2
     Private Function CarrierBit(ByVal intCar As Integer) As Integer
-        Return 1 << (7 - intCar - If(intCarriers = 2, 3, 0))
+        Return 1 << (7 - intCar - If(intFrameCarriers = 2, 3, 0))
     End Function
 
-    ' ISS: unacknowledged packets stay on their carriers, free carriers take new packets from the
-    ' queue (PSNs kept within 10 per carrier of the oldest one out); an IDLE when there is nothing
+    ' ISS: unacknowledged packets stay on their carriers in their mode, data and parity block in
+    ' turn; free carriers take new packets from the queue (PSNs kept within 10 per carrier of the
+    ' oldest one out); an IDLE when there is nothing
     Private Sub SendDataFrame()
-        For intCar As Integer = 0 To intCarriers - 1
-            If Not IsNothing(bytCarPacket(intCar)) Or lstOBQueue.Count = 0 Or PSNSpan() >= 10 * intCarriers - 1 Then Continue For
-            Dim intCount As Integer = Math.Min(22, lstOBQueue.Count)
-            bytCarPacket(intCar) = MakePacket(intNextPSN, lstOBQueue.GetRange(0, intCount).ToArray)
+        If bytCarPacket.All(Function(bytPacket) IsNothing(bytPacket)) Then
+            ' A new mode may start: the short frame for a small queue, 4FSK with ROBUST, QAM while
+            ' the ACKs score well
+            If WMCB.Robust Then intMode = 0
+            intFrameMode = If(lstOBQueue.Count <= 12, 4, intMode)
+            intFrameCarriers = If(intFrameMode = 4, 2, intCarriers)
+            blnFrameQAM = intAvg4FSKScore >= 90
+        End If
+        Dim intRoom As Integer = intModeRoom(intFrameMode)
+        For intCar As Integer = 0 To intFrameCarriers - 1
+            If Not IsNothing(bytCarPacket(intCar)) Or lstOBQueue.Count = 0 Or PSNSpan() >= 10 * intFrameCarriers - 1 Then Continue For
+            Dim intCount As Integer = Math.Min(intRoom, lstOBQueue.Count)
+            bytCarPacket(intCar) = MakePacket(intNextPSN, lstOBQueue.GetRange(0, intCount).ToArray, intRoom)
+            intCarSends(intCar) = 0
             lstOBQueue.RemoveRange(0, intCount)
             intNextPSN = If(intNextPSN = 255, 1, intNextPSN + 1)
         Next
@@ -226,15 +251,42 @@ Partial Public Class WMInterface
             If objEncode.Make2Car4FSKCodedControl(strWaveFile, 0) Then SendAndWait("IDLE")
             Exit Sub
         End If
-        Dim bytData(48 * intCarriers - 1) As Byte
-        objRS8Link.MaxCorrections = 10
-        For intCar As Integer = 0 To intCarriers - 1
+        Dim intBlock As Integer = intModeBlock(intFrameMode)
+        Dim bytData(intBlock * intFrameCarriers - 1) As Byte
+        For intCar As Integer = 0 To intFrameCarriers - 1
             ' An unused carrier carries a filler: PSN 0, count 0
-            Dim bytPacket() As Byte = If(bytCarPacket(intCar), MakePacket(0, New Byte() {}))
-            Array.Copy(objRS8Link.RSEncode(bytPacket), 0, bytData, 48 * intCar, 48)
+            Dim bytPacket() As Byte = If(bytCarPacket(intCar), MakePacket(0, New Byte() {}, intRoom))
+            Dim blnParity As Boolean = Not IsNothing(bytCarPacket(intCar)) AndAlso intCarSends(intCar) Mod 2 = 1 And intFrameMode <> 4
+            intCarSends(intCar) += 1
+            objRS8Link.MaxCorrections = If(blnParity, intModeParityT(intFrameMode), intModeT(intFrameMode))
+            Dim bytCode() As Byte = objRS8Link.RSEncode(bytPacket)
+            If blnParity Then
+                ' The parity block: 2 bytes far from the session ID, then the parity
+                bytData(intBlock * intCar) = CByte((stcConnectedCall.intSessionID >> 8) Xor &HFF)
+                bytData(intBlock * intCar + 1) = CByte((stcConnectedCall.intSessionID And &HFF) Xor &HFF)
+                Array.Copy(bytCode, bytPacket.Length, bytData, intBlock * intCar + 2, bytCode.Length - bytPacket.Length)
+            Else
+                Array.Copy(bytCode, 0, bytData, intBlock * intCar, bytCode.Length)
+            End If
         Next
-        If objEncode.MakeNCar4FSKData(strWaveFile, bytData, intCarriers) Then SendAndWait(intCarriers.ToString & " Car 4FSK Data")
+        Dim intN As Integer = intFrameCarriers
+        Dim blnMade As Boolean
+        Select Case intFrameMode
+            Case 0 : blnMade = objEncode.MakeNCar4FSKData(strWaveFile, bytData, intN)
+            Case 1 : blnMade = If(blnFrameQAM, objEncode.MakeNCar8QAMData(strWaveFile, bytData, intN), objEncode.MakeNCar4PSKData(strWaveFile, bytData, intN))
+            Case 2 : blnMade = If(blnFrameQAM, objEncode.MakeNCar16QAMData(strWaveFile, bytData, intN), objEncode.MakeNCar8PSKData(strWaveFile, bytData, intN))
+            Case 3 : blnMade = If(blnFrameQAM, objEncode.MakeNCar32QAMData(strWaveFile, bytData, intN), objEncode.MakeNCar16PSKData(strWaveFile, bytData, intN))
+            Case 4 : blnMade = objEncode.Make2Car4FSKDataShort(strWaveFile, bytData)
+        End Select
+        If blnMade Then SendAndWait(GetDataMode() & " Data")
     End Sub
+
+    ' MODE: the mode of the last data frame
+    Public Function GetDataMode() As String
+        If intFrameMode = 4 Then Return "2 Car 4FSK Short"
+        Dim strModes() As String = If(blnFrameQAM, {"4FSK", "8QAM", "16QAM", "32QAM"}, {"4FSK", "4PSK", "8PSK", "16PSK"})
+        Return intFrameCarriers.ToString & " Car " & strModes(intFrameMode)
+    End Function
 
     ' PSNs from the oldest unacknowledged packet to the next one (PSNs run 1 to 255)
     Private Function PSNSpan() As Integer
@@ -245,9 +297,9 @@ Partial Public Class WMInterface
         Return intSpan
     End Function
 
-    ' [sid hi, sid lo, PSN, count, payload zero-padded to 22, CRC16]: 28 bytes
-    Private Function MakePacket(ByVal intPSN As Integer, ByVal bytPayload() As Byte) As Byte()
-        Dim bytPacket(25) As Byte
+    ' [sid hi, sid lo, PSN, count, payload zero-padded to the room, CRC16]
+    Private Function MakePacket(ByVal intPSN As Integer, ByVal bytPayload() As Byte, ByVal intRoom As Integer) As Byte()
+        Dim bytPacket(intRoom + 3) As Byte
         bytPacket(0) = CByte(stcConnectedCall.intSessionID >> 8)
         bytPacket(1) = CByte(stcConnectedCall.intSessionID And &HFF)
         bytPacket(2) = CByte(intPSN)
@@ -315,6 +367,7 @@ Partial Public Class WMInterface
         End With
         ReDim bytCarPacket(7)
         intNextPSN = 1
+        intMode = 0
         intARQTries = 0
         blnAwaitAnswer = False
         blnTurnPending = False

@@ -109,12 +109,24 @@ Public Class ArqTests
         End Using
     End Sub
 
+    ' The modes MODE names while the receiving host has not yet got intCount bytes
+    Private Shared Function ModesWhileSending(ByVal objTNC As TncProcess, ByVal tcpData As TcpClient, ByVal intCount As Integer) As List(Of String)
+        Dim lstModes As New List(Of String)
+        Dim dttGiveUp As Date = Now.AddSeconds(60)
+        While tcpData.Available < intCount And Now < dttGiveUp
+            Threading.Thread.Sleep(500)
+            lstModes.AddRange(objTNC.Command("MODE").Where(Function(strLine) strLine.StartsWith("MODE")))
+        End While
+        Return lstModes
+    End Function
+
     <Fact>
     Public Sub ArqTurnsChangeWithBreakOverAndAutobreak()
-        Dim bytFromA(99), bytFromB(99), bytAuto(49) As Byte
+        Dim bytFromA(1199), bytFromB(99), bytAuto(49), bytRobust(299) As Byte
         Call New Random(7).NextBytes(bytFromA)
         Call New Random(9).NextBytes(bytFromB)
         Call New Random(11).NextBytes(bytAuto)
+        Call New Random(13).NextBytes(bytRobust)
         Using objA As TncProcess = StartTnc("A1AAA", "Virtual Line 2-a1", "Virtual Line 1-1a"),
               objB As TncProcess = StartTnc("B2BBB", "Virtual Line 1-1a", "Virtual Line 2-a1")
             objA.Command("CODEC TRUE")
@@ -122,10 +134,12 @@ Public Class ArqTests
             Assert.Equal({"OVER Not in IRS or ISS state, Over request ignored"}, objA.Command("OVER"))
             Using tcpA As TcpClient = OpenData(objA), tcpB As TcpClient = OpenData(objB)
                 tcpA.GetStream.Write(bytFromA, 0, bytFromA.Length)
-                WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 100")
+                WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 1200")
                 objA.Command("CONNECT B2BBB")
                 objA.WaitFor("CONNECTED")
-                Assert.Equal(bytFromA, ReadBytes(tcpB, 100))
+                ' A long transfer climbs to the faster modes
+                Assert.Contains(ModesWhileSending(objA, tcpB, 1200), Function(strMode) Not strMode.EndsWith("4FSK"))
+                Assert.Equal(bytFromA, ReadBytes(tcpB, 1200))
                 Assert.Equal({"BREAK - Not in IRS state, break request ignored"}, objA.Command("BREAK"))
 
                 ' B's host breaks in and sends
@@ -141,6 +155,15 @@ Public Class ArqTests
                 tcpA.GetStream.Write(bytAuto, 0, bytAuto.Length)
                 objA.WaitFor("NEWSTATE ISS")
                 Assert.Equal(bytAuto, ReadBytes(tcpB, 50))
+
+                ' ROBUST holds the ISS to 4FSK
+                objA.Command("ROBUST TRUE")
+                tcpA.GetStream.Write(bytRobust, 0, bytRobust.Length)
+                ' (MODE names the last frame's mode: the one before ROBUST until the first frame)
+                Dim lstRobust As List(Of String) = ModesWhileSending(objA, tcpB, 300).SkipWhile(Function(strMode) Not strMode.EndsWith("4FSK")).ToList
+                Assert.NotEmpty(lstRobust)
+                Assert.All(lstRobust, Sub(strMode) Assert.Equal("MODE 8 Car 4FSK", strMode))
+                Assert.Equal(bytRobust, ReadBytes(tcpB, 300))
 
                 ' OVER from the ISS hands the turn to B
                 Assert.Contains("OVER OVER initiated", objA.Command("OVER"))
