@@ -208,6 +208,7 @@ Partial Public Class WMInterface
 
     ' Counts the acknowledged carriers as confirmed and frees them for new packets
     Private Sub ConfirmCarriers(ByVal intMask As Integer)
+        Dim blnRepeats As Boolean = intCarSends.Take(intFrameCarriers).Any(Function(intSends) intSends > 1)
         For intCar As Integer = 0 To intFrameCarriers - 1
             If (intMask And CarrierBit(intCar)) = 0 OrElse IsNothing(bytCarPacket(intCar)) Then Continue For
             Dim intCount As Integer = bytCarPacket(intCar)(3)
@@ -216,9 +217,13 @@ Partial Public Class WMInterface
             queConfirmed.Enqueue(New KeyValuePair(Of Date, Integer)(Now, intCount))
             bytCarPacket(intCar) = Nothing
         Next
-        ' A data frame fully acknowledged: one mode up; one with a carrier missed: one down
+        ' A data frame of new packets fully acknowledged: one mode up; one with a carrier missed: one down
         If intFrameMode = 4 Then Exit Sub
-        If bytCarPacket.All(Function(bytPacket) IsNothing(bytPacket)) Then intMode = Math.Min(3, intMode + 1) Else intMode = Math.Max(0, intMode - 1)
+        If bytCarPacket.Any(Function(bytPacket) Not IsNothing(bytPacket)) Then
+            intMode = Math.Max(0, intMode - 1)
+        ElseIf Not blnRepeats Then
+            intMode = Math.Min(3, intMode + 1)
+        End If
     End Sub
 
     ' The ACK bit of a carrier: 2^(7-c) with 8 carriers, the middle two bits with 2
@@ -256,7 +261,8 @@ Partial Public Class WMInterface
         For intCar As Integer = 0 To intFrameCarriers - 1
             ' An unused carrier carries a filler: PSN 0, count 0
             Dim bytPacket() As Byte = If(bytCarPacket(intCar), MakePacket(0, New Byte() {}, intRoom))
-            Dim blnParity As Boolean = Not IsNothing(bytCarPacket(intCar)) AndAlso intCarSends(intCar) Mod 2 = 1 And intFrameMode <> 4
+            If IsNothing(bytCarPacket(intCar)) Then intCarSends(intCar) = 0
+            Dim blnParity As Boolean = intCarSends(intCar) Mod 2 = 1 And intFrameMode <> 4
             intCarSends(intCar) += 1
             objRS8Link.MaxCorrections = If(blnParity, intModeParityT(intFrameMode), intModeT(intFrameMode))
             Dim bytCode() As Byte = objRS8Link.RSEncode(bytPacket)

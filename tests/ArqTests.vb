@@ -173,4 +173,44 @@ Public Class ArqTests
         End Using
     End Sub
 
+    ' Plays a tone on a virtual line from intFromMs to intToMs from now, as a third station would
+    Private Sub PlayTone(ByVal intLine As Integer, ByVal dblHz As Double, ByVal intFromMs As Integer, ByVal intToMs As Integer)
+        Dim lngStart As Long = CLng((DateTime.UtcNow - New DateTime(2024, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds * 12000) + 12 * intFromMs
+        Dim intCount As Integer = 12 * (intToMs - intFromMs)
+        Dim bytTone(2 * intCount - 1) As Byte
+        For intN As Integer = 0 To intCount - 1
+            BitConverter.GetBytes(CShort(10000 * Math.Cos(2 * Math.PI * dblHz * intN / 12000))).CopyTo(bytTone, 2 * intN)
+        Next
+        Dim strFolder As String = IO.Path.Combine(strAudioDir, "line" & intLine)
+        Dim strTemp As String = IO.Path.Combine(strFolder, Guid.NewGuid.ToString("N") & ".tmp")
+        IO.Directory.CreateDirectory(strFolder)
+        IO.File.WriteAllBytes(strTemp, bytTone)
+        IO.File.Move(strTemp, IO.Path.Combine(strFolder, String.Format("{0}_{1}_12000_{2}_0.pcm", lngStart, intCount, Process.GetCurrentProcess.Id)))
+    End Sub
+
+    <Fact>
+    Public Sub ArqMendsALostCarrierFromItsParityHalf()
+        Dim bytSent(175) As Byte     ' one 4FSK frame: 8 packets of 22 bytes
+        Call New Random(15).NextBytes(bytSent)
+        Using objA As TncProcess = StartTnc("A1AAA", "Virtual Line 2-a1", "Virtual Line 1-1a"),
+              objB As TncProcess = StartTnc("B2BBB", "Virtual Line 1-1a", "Virtual Line 2-a1")
+            objA.Command("CODEC TRUE")
+            objB.Command("CODEC TRUE")
+            Using tcpA As TcpClient = OpenData(objA), tcpB As TcpClient = OpenData(objB)
+                tcpA.GetStream.Write(bytSent, 0, bytSent.Length)
+                WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 176")
+                objA.Command("CONNECT B2BBB")
+                objA.WaitFor("CONNECTED")
+                ' A tone on carrier 0 (843.75 Hz) over about 15 of its first 28 bytes in the first
+                ' frame: more than its data block mends (10), fewer than data and parity block (23)
+                Dim dttConnected As Date = Now
+                PlayTone(1, 843.75, 750, 2000)
+                Assert.Equal(bytSent, ReadBytes(tcpB, 176))
+                ' The second frame's parity block mended it; the data block again would take a third
+                Assert.InRange((Now - dttConnected).TotalSeconds, 8, 13.5)
+                WaitForReply(objA, "BUFFERS", "BUFFERS 0 176 0 176 176")
+            End Using
+        End Using
+    End Sub
+
 End Class
