@@ -173,13 +173,16 @@ Public Class ArqTests
         End Using
     End Sub
 
-    ' Plays a tone on a virtual line from intFromMs to intToMs from now, as a third station would
+    ' Plays a tone (or noise, dblHz 0) on a virtual line from intFromMs to intToMs from now, as a
+    ' third station would
     Private Sub PlayTone(ByVal intLine As Integer, ByVal dblHz As Double, ByVal intFromMs As Integer, ByVal intToMs As Integer)
+        Dim objNoise As New Random(5)
         Dim lngStart As Long = CLng((DateTime.UtcNow - New DateTime(2024, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds * 12000) + 12 * intFromMs
         Dim intCount As Integer = 12 * (intToMs - intFromMs)
         Dim bytTone(2 * intCount - 1) As Byte
         For intN As Integer = 0 To intCount - 1
-            BitConverter.GetBytes(CShort(10000 * Math.Cos(2 * Math.PI * dblHz * intN / 12000))).CopyTo(bytTone, 2 * intN)
+            Dim dblValue As Double = If(dblHz = 0, 2 * objNoise.NextDouble - 1, Math.Cos(2 * Math.PI * dblHz * intN / 12000))
+            BitConverter.GetBytes(CShort(10000 * dblValue)).CopyTo(bytTone, 2 * intN)
         Next
         Dim strFolder As String = IO.Path.Combine(strAudioDir, "line" & intLine)
         Dim strTemp As String = IO.Path.Combine(strFolder, Guid.NewGuid.ToString("N") & ".tmp")
@@ -189,9 +192,11 @@ Public Class ArqTests
     End Sub
 
     <Fact>
-    Public Sub ArqMendsALostCarrierFromItsParityHalf()
-        Dim bytSent(175) As Byte     ' one 4FSK frame: 8 packets of 22 bytes
-        Call New Random(15).NextBytes(bytSent)
+    Public Sub ArqMendsALostCarrierAndStepsDownInNoise()
+        Dim bytSent(175), bytClimb(447), bytNoisy(299), bytAfter(99) As Byte     ' 176: one 4FSK frame of 8 packets
+        For Each bytData As Byte() In {bytSent, bytClimb, bytNoisy, bytAfter}
+            Call New Random(bytData.Length).NextBytes(bytData)
+        Next
         Using objA As TncProcess = StartTnc("A1AAA", "Virtual Line 2-a1", "Virtual Line 1-1a"),
               objB As TncProcess = StartTnc("B2BBB", "Virtual Line 1-1a", "Virtual Line 2-a1")
             objA.Command("CODEC TRUE")
@@ -209,6 +214,18 @@ Public Class ArqTests
                 ' The second frame's parity block mended it; the data block again would take a third
                 Assert.InRange((Now - dttConnected).TotalSeconds, 8, 13.5)
                 WaitForReply(objA, "BUFFERS", "BUFFERS 0 176 0 176 176")
+
+                ' Two frames climb to 8PSK; in noise its frame and the repeat go unanswered, the
+                ' mode steps down, and the next data goes in a slower mode
+                tcpA.GetStream.Write(bytClimb, 0, bytClimb.Length)
+                Assert.Equal(bytClimb, ReadBytes(tcpB, 448))
+                PlayTone(1, 0, 0, 9000)
+                tcpA.GetStream.Write(bytNoisy, 0, bytNoisy.Length)
+                Assert.Contains("MODE 8 Car 8PSK", ModesWhileSending(objA, tcpB, 300))
+                Assert.Equal(bytNoisy, ReadBytes(tcpB, 300))
+                tcpA.GetStream.Write(bytAfter, 0, bytAfter.Length)
+                Assert.Equal(bytAfter, ReadBytes(tcpB, 100))
+                Assert.Contains(objA.Command("MODE").Last, {"MODE 8 Car 4FSK", "MODE 8 Car 4PSK", "MODE 8 Car 8QAM"})
             End Using
         End Using
     End Sub
