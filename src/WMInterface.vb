@@ -5,6 +5,7 @@
 Public Class WMInterface
 
     Private Const strINISection As String = "WINMOR TNC Form"
+    Friend objEncode As New WMEncode
 
     Private Sub WMInterface_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         objINIFile = New INIFile(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WINMOR TNC.ini"))
