@@ -106,6 +106,7 @@ Partial Public Class WMInterface
                 intResult = objDecode.Decode2Car4FSKControl(intRcvPtr, dblRcvI, dblRcvQ, intScore)
             Case 2
                 intResult = objDecode.DecodeACK4FSKFEC(intRcvPtr, dblRcvI, dblRcvQ, intScore)
+                UpdateAvgScore(intAvg4FSKScore, intScore)       ' the ISS's measure of the channel
             Case 3
                 intResult = objDecode.Decode4FSKDataShort(intRcvPtr, dblRcvI, dblRcvQ, intSymbols, intNumCar)
             Case 4, 8
