@@ -235,7 +235,7 @@ Partial Public Class WMInterface
     ' turn; free carriers take new packets from the queue (PSNs kept within 10 per carrier of the
     ' oldest one out); an IDLE when there is nothing
     Private Sub SendDataFrame()
-        If bytCarPacket.All(Function(bytPacket) IsNothing(bytPacket)) Then
+        If bytCarPacket.All(Function(bytPacket) IsNothing(bytPacket)) And lstOBQueue.Count > 0 Then
             ' A new mode may start: the short frame for a small queue, 4FSK with ROBUST, QAM while
             ' the ACKs score well
             If WMCB.Robust Then intMode = 0

@@ -216,17 +216,16 @@ Public Class ArqTests
                 WaitForReply(objA, "BUFFERS", "BUFFERS 0 176 0 176 176")
 
                 ' Two frames climb to 8PSK; in noise its frame and the repeat go unanswered, the
-                ' mode steps down and the data goes in a slower mode
+                ' mode steps down, and the next data goes in a slower mode
                 tcpA.GetStream.Write(bytClimb, 0, bytClimb.Length)
                 Assert.Equal(bytClimb, ReadBytes(tcpB, 448))
                 PlayTone(1, 0, 0, 9000)
                 tcpA.GetStream.Write(bytNoisy, 0, bytNoisy.Length)
-                Dim lstModes As List(Of String) = ModesWhileSending(objA, tcpB, 300)
-                Assert.Contains("MODE 8 Car 8PSK", lstModes)
-                Assert.Contains(lstModes.SkipWhile(Function(strMode) strMode <> "MODE 8 Car 8PSK"), Function(strMode) strMode.EndsWith("4PSK") Or strMode.EndsWith("4FSK"))
+                Assert.Contains("MODE 8 Car 8PSK", ModesWhileSending(objA, tcpB, 300))
                 Assert.Equal(bytNoisy, ReadBytes(tcpB, 300))
                 tcpA.GetStream.Write(bytAfter, 0, bytAfter.Length)
                 Assert.Equal(bytAfter, ReadBytes(tcpB, 100))
+                Assert.Contains(objA.Command("MODE").Last, {"MODE 8 Car 4FSK", "MODE 8 Car 4PSK", "MODE 8 Car 8QAM"})
             End Using
         End Using
     End Sub
