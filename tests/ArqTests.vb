@@ -182,7 +182,7 @@ Public Class ArqTests
         Dim bytTone(2 * intCount - 1) As Byte
         For intN As Integer = 0 To intCount - 1
             Dim dblValue As Double = If(dblHz = 0, 2 * objNoise.NextDouble - 1, Math.Cos(2 * Math.PI * dblHz * intN / 12000))
-            BitConverter.GetBytes(CShort(10000 * dblValue)).CopyTo(bytTone, 2 * intN)
+            BitConverter.GetBytes(CShort(If(dblHz = 0, 30000, 10000) * dblValue)).CopyTo(bytTone, 2 * intN)
         Next
         Dim strFolder As String = IO.Path.Combine(strAudioDir, "line" & intLine)
         Dim strTemp As String = IO.Path.Combine(strFolder, Guid.NewGuid.ToString("N") & ".tmp")
