@@ -193,7 +193,9 @@ Partial Public Class WMInterface
             SendTurn()                  ' my BREAK in place of the ACK
         Else
             ' A frame of the ISS: the first one of the session makes me IRS, one heard as ISS
-            ' means my OVER was taken; each gets an ACK
+            ' means my OVER was taken; each gets an ACK. 2-carrier data frames (types 4 to 7) go
+            ' out only in a 500 Hz session: the called station learns its caller's bandwidth so
+            If intFrameType >= 4 And intFrameType <= 7 Then stcConnectedCall.intSessionBW = 500 : intCarriers = 2
             If enmState = ConnectionState.ConnectPending Then
                 NewState(ConnectionState.IRS)
                 objWMPort.SendCommand("CONNECTED " & stcConnectedCall.strCallsign & " " & stcConnectedCall.intSessionBW.ToString)

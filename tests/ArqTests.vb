@@ -62,10 +62,15 @@ Public Class ArqTests
                 objB.WaitFor("DISCONNECTED")
                 Assert.Equal({"STATE Disconnected"}, objB.Command("STATE"))
 
-                ' A call given by MYAUX answers; the IRS ends this session
+                ' A call given by MYAUX answers, at the 500 Hz that A's BW sets and B learns from
+                ' A's first data frame; the IRS ends this session
+                tcpA.GetStream.Write(bytSent, 0, 44)
+                WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 44")
+                objA.Command("BW 500")
                 objA.Command("CONNECT C3CCC")
-                Assert.Equal("CONNECTED C3CCC 1600", objA.WaitFor("CONNECTED"))
-                Assert.Equal("CONNECTED A1AAA 1600", objB.WaitFor("CONNECTED"))
+                Assert.Equal("CONNECTED C3CCC 500", objA.WaitFor("CONNECTED"))
+                Assert.Equal(bytSent.Take(44).ToArray, ReadBytes(tcpB, 44))
+                Assert.Equal("CONNECTED A1AAA 500", objB.WaitFor("CONNECTED"))
                 objB.Command("DISCONNECT")
                 objB.WaitFor("DISCONNECTED")
                 objA.WaitFor("DISCONNECTED")
