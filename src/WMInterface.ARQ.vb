@@ -7,7 +7,12 @@ Partial Public Class WMInterface
     Private Const intDisconnectTries As Integer = 5
     Private lstOBQueue As New List(Of Byte)             ' bytes from the host not yet put in a packet or FEC frame
     Private bytCarPacket(7)() As Byte                   ' ISS: the packet on each carrier until it is acknowledged
-    Private intCarriers As Integer = 2                  ' of the session: 2 at 500 Hz, 8 at 1600
+    ' Carriers of the session: 2 at 500 Hz, 8 at 1600
+    Private ReadOnly Property intCarriers As Integer
+        Get
+            Return If(stcConnectedCall.intSessionBW = 500, 2, 8)
+        End Get
+    End Property
     Private intNextPSN As Integer = 1
     Private intARQTries As Integer
     Private blnAwaitAnswer As Boolean                   ' a frame went out (or is due from the ISS) and its answer is awaited
@@ -146,7 +151,6 @@ Partial Public Class WMInterface
             StartSession()
             stcConnectedCall.strCallsign = strLastRcvdCall
             stcConnectedCall.intSessionID = intLastRcvdSessionID
-            intCarriers = If(stcConnectedCall.intSessionBW = 500, 2, 8)
             If enmState = ConnectionState.Disconnected Then NewState(ConnectionState.ConnectPending)
             ' The ACK mask tells the caller my session bandwidth in 100 Hz
             SendACK(stcConnectedCall.intSessionBW \ 100)
@@ -165,7 +169,6 @@ Partial Public Class WMInterface
                 blnAwaitAnswer = False
                 stcConnectedCall.strCallsign = strRemoteCall
                 stcConnectedCall.intSessionBW = If(intResult = 5, 500, WMCB.Bandwidth)
-                intCarriers = If(stcConnectedCall.intSessionBW = 500, 2, 8)
                 NewState(ConnectionState.ISS)
                 objWMPort.SendCommand("CONNECTED " & strRemoteCall & " " & stcConnectedCall.intSessionBW.ToString)
             ElseIf blnTurnSent Then
@@ -195,7 +198,7 @@ Partial Public Class WMInterface
             ' A frame of the ISS: the first one of the session makes me IRS, one heard as ISS
             ' means my OVER was taken; each gets an ACK. 2-carrier data frames (types 4 to 7) go
             ' out only in a 500 Hz session: the called station learns its caller's bandwidth so
-            If intFrameType >= 4 And intFrameType <= 7 Then stcConnectedCall.intSessionBW = 500 : intCarriers = 2
+            If intFrameType >= 4 And intFrameType <= 7 Then stcConnectedCall.intSessionBW = 500
             If enmState = ConnectionState.ConnectPending Then
                 NewState(ConnectionState.IRS)
                 objWMPort.SendCommand("CONNECTED " & stcConnectedCall.strCallsign & " " & stcConnectedCall.intSessionBW.ToString)
