@@ -8,7 +8,7 @@ Public Class BasicSetup
     ''' </summary>
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         'Perform validations
-        Dim TCPIPControlPort As Short
+        Dim TCPIPControlPort As UShort
 
         'Verify new call sign
         If Not IsValidRadioCallsign(txtMycall.Text.Trim) Then
@@ -19,7 +19,7 @@ Public Class BasicSetup
         Try
             ' The parsed value is only used for the ini write below; WMCB gets its own Integer
             ' conversion of the untrimmed text.
-            TCPIPControlPort = CType(txtTCIPControl.Text.Trim, Short)
+            TCPIPControlPort = CType(txtTCIPControl.Text.Trim, UShort)
 
         Catch e4 As Exception
             MsgBox("TCPIP Control port must be an integer < 65536!", vbExclamation, "Invalid TCP Control Port number!")
@@ -71,6 +71,8 @@ Public Class BasicSetup
         WMCB.StartMinimized = chkStartMinimized.Checked
         WMCB.WMDebugLog = chkDebugLog.Checked
         WMCB.CommandTrace = chkCMDTrace.Checked
+        WMCB.CaptureDevice = cmbCapture.Text.Trim
+        WMCB.PlaybackDevice = cmbPlayback.Text.Trim
 
         objINIFile.WriteInteger("WINMOR TNC Form", "TCP Control Port", TCPIPControlPort)
 

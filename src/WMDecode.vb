@@ -181,7 +181,7 @@ Public Class WMDecode
 
         ' \\ CRC is two bytes at end of message at intPtr & intPtr + 1, so intPtr + 1 + 1 must be <= Data.length
         ' \\    intPrt + 2 <= Data.length,  therefore  length - intPtr >= 2
-        If intPtr = 0 Or (Data.Length - intPtr < 2) Then Return False
+        If intPtr <= 0 Or (Data.Length - intPtr < 2) Then Return False
 
         ' Works on a copy so that Data keeps its length. The last two bytes of tmpData after
         ' GenCRC16 are compared as the computed CRC.
@@ -198,7 +198,7 @@ Public Class WMDecode
     ''' </summary>
     Private Function CRCCheck8(ByRef Data() As Byte, ByVal intPtr As Integer) As Boolean
 
-        If intPtr = 0 Or (Data.Length - intPtr < 1) Then Return False
+        If intPtr <= 0 Or (Data.Length - intPtr < 1) Then Return False
 
         Dim tmpData(intPtr - 1) As Byte
         Array.Copy(Data, 0, tmpData, 0, tmpData.Length)
@@ -747,6 +747,7 @@ Public Class WMDecode
                 WMLogs.Exception("[DecodeV4FSKFECData] bytCarData.length = 0 for carrier: " & carn.ToString)
             End If
         Next carn
+        queTNCStatus.Enqueue(objStatus)
 
     End Sub     '\\ Public Sub DecodeV4FSKFECData
 

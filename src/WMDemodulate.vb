@@ -191,7 +191,7 @@ Public Class WMDemodulate
 				End If
 
 				' To make bin searching more efficient, only calc mag at bins we look at below
-				For intI = intBinLow - 5 To intBinHigh + 5
+				For intI = intBinLow - 7 To intBinHigh + 7
 					aryMag(intI) = Math.Sqrt(aryFFTOutI(intI) ^ 2 + aryFFTOutQ(intI) ^ 2)
 				Next
 
@@ -1038,6 +1038,9 @@ Public Class WMDemodulate
 		' Per-bin mean of the remaining bins, floored at 1000 so quiet input neither inflates the
 		' ratio nor divides by zero.
 		dblMeanTotal = Math.Max(1000, (dblMeanTotal - dblThisPeak) / (intBinHigh - intBinLow - 5))
+
+		' The first call seeds both averages with its mean, so their ratio starts at 1.
+		If dblMeanMean = 0 Then dblMeanMean = dblMeanTotal : dblMagPeak = dblMeanTotal
 
 		' Exponential average with weight 0.05; it tracks the peak-to-mean ratio.
 		dblMeanPeak = (1 - dblAttack) * dblMeanPeak + dblAttack * dblThisPeak / dblMeanTotal

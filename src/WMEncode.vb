@@ -360,7 +360,7 @@ Public Class WMEncode
         Dim bytEncoded() As Byte
         Dim intCarNum, intBitNum As Integer
         Dim bytRS8Code() As Byte
-        Dim bytBitMask As Byte
+        Dim bytBitMask As Byte = 128
         For intCarNum = 0 To intNumCar - 1
             Array.Copy(Data, intCarNum * (bytData.Length - 1), bytData, 0, bytData.Length - 1)
             objVBViterbi.ResetEncoder()

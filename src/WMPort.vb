@@ -623,9 +623,10 @@ Public Class WMPort
             Case "SENDID"
                 If Not strParameter = "" Then
                     If IsNumeric(strParameter) Then
-                        If Not enmWINMORState = ConnectionState.Disconnected Then SendCommand("FAULT not in DISCONNECTED state")
                         Dim strDummy As String = ""
-                        If Not objVirtualTNC.SendDisconnectedID(strDummy, CInt(strParameter)) Then
+                        If Not enmWINMORState = ConnectionState.Disconnected Then
+                            SendCommand("FAULT not in DISCONNECTED state")
+                        ElseIf Not objVirtualTNC.SendDisconnectedID(strDummy, CInt(strParameter)) Then
                             SendCommand("FAULT " & strDummy)
                         End If
                     Else
@@ -718,14 +719,15 @@ Public Class WMPort
         ' Once a forced close is flagged, nothing more is sent.
         If WMGlobals.blnForceClose Then Exit Sub
 
-        ' intSendRetries is Static, so the count is kept across calls. Reaching 10 sets
-        ' blnForceClose, after which every send is dropped.
+        ' intSendRetries counts the would-block retries of one reply; a send that goes through
+        ' clears it. Reaching 10 sets blnForceClose, after which every send is dropped.
         Static intSendRetries As Integer
 
         On Error GoTo TrySendAgain
         'Send to the other UI or WINMOR app on the local CPU
         If Not strTCPControlConnectionID = "" Then
             objTCPControl.SendLine(strTCPControlConnectionID, strText)
+            intSendRetries = 0
             If WMCB.CommandTrace Then WMLogs.WriteDebug("Send Reply: " & strText)
             Exit Sub
 
@@ -764,11 +766,12 @@ NoControlConnection:
 
             On Error GoTo TrySendAgain
             objTCPData.Send(strTCPDataConnectionID, bytData)
+            intSendRetries = 0
             Exit Sub
 
 TrySendAgain:
             ' This follows the same rule as SendCommand: 300 ms wait, event pump, and at most ten
-            ' counted tries before blnForceClose is set.
+            ' counted tries of one send before blnForceClose is set.
             If Err.Description.IndexOf("Operation would block") <> -1 Then
                 Thread.Sleep(300)
                 objTCPData.DoEvents()   'payload was not sent so try again later

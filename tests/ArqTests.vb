@@ -54,6 +54,7 @@ Public Class ArqTests
                 WaitForReply(objA, "OUTQUEUED", "OUTQUEUED 300")
                 Assert.Contains("CONNECT IN PROCESS", objA.Command("CONNECT B2BBB"))
                 Assert.Equal("CONNECTED B2BBB 1600", objA.WaitFor("CONNECTED"))
+                Assert.Equal({"FAULT not in DISCONNECTED state"}, objA.Command("SENDID 0").Where(Function(strLine) strLine.StartsWith("FAULT")))
                 Assert.Equal(bytSent, ReadBytes(tcpB, 300))
                 Assert.Equal("CONNECTED A1AAA 1600", objB.WaitFor("CONNECTED"))
                 WaitForReply(objA, "BUFFERS", "BUFFERS 0 300 0 300 300")

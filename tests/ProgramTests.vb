@@ -60,8 +60,15 @@ Public Class ProgramTests
             dlgSetup.txtGridSquare.Text = "fn31pr"
             dlgSetup.txtTCIPControl.Text = intPort.ToString
             dlgSetup.txtTCPAddress.Text = "127.0.0.1"
+            dlgSetup.cmbCapture.Text = "Virtual Line 2-a1"
+            dlgSetup.cmbPlayback.Text = "Virtual Line 1-1a"
             dlgSetup.OK_Button.PerformClick()
             Assert.Equal(System.Windows.Forms.DialogResult.OK, dlgSetup.DialogResult)
+        End Using
+        ' The running TNC takes the devices too: the dialog opened next shows them
+        Using dlgNext As New BasicSetup
+            dlgNext.Show()
+            Assert.Equal({"Virtual Line 2-a1", "Virtual Line 1-1a"}, {dlgNext.cmbCapture.Text, dlgNext.cmbPlayback.Text})
         End Using
         Using objTNC As New TncProcess("", strFolder)
             Assert.Equal({"MYC K1ABC"}, objTNC.Command("MYC"))
