@@ -280,13 +280,12 @@ Partial Public Class WMInterface
                 Array.Copy(bytCode, 0, bytData, intBlock * intCar, bytCode.Length)
             End If
         Next
-        Dim intN As Integer = intFrameCarriers
         Dim blnMade As Boolean
         Select Case intFrameMode
-            Case 0 : blnMade = objEncode.MakeNCar4FSKData(strWaveFile, bytData, intN)
-            Case 1 : blnMade = If(blnFrameQAM, objEncode.MakeNCar8QAMData(strWaveFile, bytData, intN), objEncode.MakeNCar4PSKData(strWaveFile, bytData, intN))
-            Case 2 : blnMade = If(blnFrameQAM, objEncode.MakeNCar16QAMData(strWaveFile, bytData, intN), objEncode.MakeNCar8PSKData(strWaveFile, bytData, intN))
-            Case 3 : blnMade = If(blnFrameQAM, objEncode.MakeNCar32QAMData(strWaveFile, bytData, intN), objEncode.MakeNCar16PSKData(strWaveFile, bytData, intN))
+            Case 0 : blnMade = objEncode.MakeNCar4FSKData(strWaveFile, bytData, intFrameCarriers)
+            Case 1 : blnMade = If(blnFrameQAM, objEncode.MakeNCar8QAMData(strWaveFile, bytData, intFrameCarriers), objEncode.MakeNCar4PSKData(strWaveFile, bytData, intFrameCarriers))
+            Case 2 : blnMade = If(blnFrameQAM, objEncode.MakeNCar16QAMData(strWaveFile, bytData, intFrameCarriers), objEncode.MakeNCar8PSKData(strWaveFile, bytData, intFrameCarriers))
+            Case 3 : blnMade = If(blnFrameQAM, objEncode.MakeNCar32QAMData(strWaveFile, bytData, intFrameCarriers), objEncode.MakeNCar16PSKData(strWaveFile, bytData, intFrameCarriers))
             Case 4 : blnMade = objEncode.Make2Car4FSKDataShort(strWaveFile, bytData)
         End Select
         If blnMade Then SendAndWait(GetDataMode() & " Data")
