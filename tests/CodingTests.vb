@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class CodingTests
 
     ' Changes intCount symbols spread over data and parity by nonzero values below intMax.
