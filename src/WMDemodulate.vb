@@ -82,8 +82,7 @@ Public Class WMDemodulate
 		' is continuous between buffers.
 		Static dblNCOphase As Double = 0.0      ' This variable must retain its value across multiple calls to this routine.
 
-		Dim dblAngStep, dblAngLimit, dblNCOphaseStep As Double
-		Dim intLen As Integer
+		Dim dblAngStep, dblAngLimit As Double
 		Dim intI As Integer
 		Dim dblISample, dblQSample As Double
 		Dim dblCos, dblSin As Double
